@@ -5,7 +5,7 @@ Imports Microsoft.Win32
 Public Class MainForm
     'APIのプロトタイプ宣言
     Private Declare Function OpenProcess Lib "kernel32" (ByVal dwDesiredAccess As Long, ByVal bInheritHandle As Long, ByVal dwProcessId As Long) As Long
-    Private Declare Function GetExitCodeProcess Lib "kernel32" (ByVal hProcess As Long, ByVal lpExitCode As Long) As Long
+    Private Declare Function GetExitCodeProcess Lib "kernel32" (ByVal hProcess As Long, ByRef lpExitCode As Long) As Long
     Private Declare Function CloseHandle Lib "kernel32" (ByVal hObject As Long) As Long
     Const PROCESS_QUERY_INFORMATION As Long = &H400
     Const STILL_ACTIVE As Long = &H103
@@ -57,7 +57,7 @@ Public Class MainForm
             Exit Function
         End If
 
-        Call xmlHttp.Open("GET", "https://installer-info.example/xlsocmjson", False)
+        Call xmlHttp.Open("GET", System.Configuration.ConfigurationManager.AppSettings("InformationUrl"), False)
 
         Call xmlHttp.Send()
 
@@ -204,7 +204,7 @@ Public Class MainForm
         If (Not IsInstalledNetFramework4FromRegistry()) Then
             ''構築したインストール環境にNetFramework4.0がない時
             OutputFilePath = System.IO.Path.GetTempFileName()
-            Dim myUri As System.Uri = New System.Uri("https://go.microsoft.com/fwlink/?LinkId=746572")
+            Dim myUri As System.Uri = New System.Uri(System.Configuration.ConfigurationManager.AppSettings("NetFramework4Url"))
             ''ダウンロード
             Try
                 _WebClient.DownloadFileAsync(myUri, OutputFilePath)
