@@ -27,6 +27,7 @@ trap 'kill $server $xvfb 2>/dev/null' EXIT
 if [ -z "${DISPLAY:-}" ]; then
     Xvfb :73 -screen 0 1024x768x24 & xvfb=$!
     export DISPLAY=:73
+    until [ -e /tmp/.X11-unix/X73 ]; do sleep 0.2; done
 fi
 until (exec 3<>/dev/tcp/127.0.0.1/8731) 2>/dev/null; do sleep 0.2; done
 export MONO_IOMAP=all PATH=$here/stubs/commands:$PATH EXCEL_STUB=${EXCEL_STUB:-64}
