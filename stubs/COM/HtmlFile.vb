@@ -35,7 +35,7 @@ Public Class HtmlElement
         attributes(name) = value
     End Sub
 
-    Public Function getAttribute(name As String) As String
+    Friend Function getAttribute(name As String) As String
         Dim value As String = Nothing
         attributes.TryGetValue(name, value)
         Return value
