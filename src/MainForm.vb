@@ -4,9 +4,9 @@ Imports Microsoft.Win32
 
 Public Class MainForm
     'APIのプロトタイプ宣言
-    Private Declare Function OpenProcess Lib "kernel32" (ByVal dwDesiredAccess As Long, ByVal bInheritHandle As Long, ByVal dwProcessId As Long) As Long
-    Private Declare Function GetExitCodeProcess Lib "kernel32" (ByVal hProcess As Long, ByRef lpExitCode As Long) As Long
-    Private Declare Function CloseHandle Lib "kernel32" (ByVal hObject As Long) As Long
+    Private Declare Function OpenProcess Lib "kernel32" (ByVal dwDesiredAccess As Integer, ByVal bInheritHandle As Integer, ByVal dwProcessId As Integer) As IntPtr
+    Private Declare Function GetExitCodeProcess Lib "kernel32" (ByVal hProcess As IntPtr, ByRef lpExitCode As Integer) As Integer
+    Private Declare Function CloseHandle Lib "kernel32" (ByVal hObject As IntPtr) As Integer
     Const PROCESS_QUERY_INFORMATION As Long = &H400
     Const STILL_ACTIVE As Long = &H103
 
@@ -59,7 +59,12 @@ Public Class MainForm
 
         Call xmlHttp.Open("GET", System.Configuration.ConfigurationManager.AppSettings("InformationUrl"), False)
 
-        Call xmlHttp.Send()
+        Try
+            Call xmlHttp.Send()
+        Catch ex As Exception
+            GetInformationJson = ""
+            Exit Function
+        End Try
 
         Dim response = xmlHttp.responseText
 
@@ -95,8 +100,8 @@ Public Class MainForm
     ''' <param name="aWindowstyle">ウィンドウスタイル</param>
     Private Sub ShellEnd(ByVal aCommand As String, Optional ByVal aWindowstyle As Integer = vbNormalFocus)
       Dim ProcID As Long
-      Dim ProcHwnd As Long
-      Dim exitcode As Long
+      Dim ProcHwnd As IntPtr
+      Dim exitcode As Integer
 
         If Len(aCommand) > 8191 Then
             MsgBox("実行コマンドの文字数が8192文字を超えているため、実行に失敗しました。", vbOKOnly + vbCritical, "報告")

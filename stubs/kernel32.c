@@ -1,5 +1,6 @@
 /* Stand-in for the three kernel32 functions that MainForm declares, built as libkernel32.so
-   into the program's folder. A process handle is the process id. */
+   into the program's folder, with Windows' widths (DWORD and BOOL 32 bits, HANDLE a pointer).
+   A process handle is the process id. */
 #include <stdint.h>
 #include <stdio.h>
 #include <stdlib.h>
@@ -7,17 +8,17 @@
 
 #define STILL_ACTIVE 0x103
 
-int64_t OpenProcess(int64_t desiredAccess, int64_t inheritHandle, int64_t processId)
+void *OpenProcess(uint32_t desiredAccess, int32_t inheritHandle, uint32_t processId)
 {
-    return processId;
+    return (void *)(intptr_t)processId;
 }
 
 /* STILL_ACTIVE while the process lives; once it has ended its exit code, or 0 where it
    cannot be known (it has been reaped). */
-int64_t GetExitCodeProcess(int64_t process, int64_t *exitCode)
+int32_t GetExitCodeProcess(void *process, uint32_t *exitCode)
 {
     char path[64], stat[1024];
-    snprintf(path, sizeof path, "/proc/%lld/stat", (long long)process);
+    snprintf(path, sizeof path, "/proc/%ld/stat", (long)(intptr_t)process);
     FILE *file = fopen(path, "r");
     size_t length = file ? fread(stat, 1, sizeof stat - 1, file) : 0;
     if (file)
@@ -33,7 +34,7 @@ int64_t GetExitCodeProcess(int64_t process, int64_t *exitCode)
     return 1;
 }
 
-int64_t CloseHandle(int64_t object)
+int32_t CloseHandle(void *object)
 {
     return 1;
 }

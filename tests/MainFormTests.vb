@@ -42,6 +42,12 @@ Public Class MainFormTests
     <Fact>
     Public Sub GetInformationJsonReadsTheConfiguredUrl()
         Assert.Contains("""izaRSSaddin_required_version_force""", New MainForm().GetInformationJson())
+        ' An unreachable server gives no information, for which Load shows its message.
+        Dim config = Path.GetTempFileName()
+        File.WriteAllText(config, "<configuration><appSettings><add key=""InformationUrl"" value=""http://127.0.0.1:1/info.json"" /></appSettings></configuration>")
+        Dim offline = AppDomain.CreateDomain("offline", Nothing, New AppDomainSetup With {.ApplicationBase = AppDomain.CurrentDomain.BaseDirectory, .ConfigurationFile = config})
+        offline.DoCallBack(Sub() AppDomain.CurrentDomain.SetData("json", New MainForm().GetInformationJson()))
+        Assert.Equal("", offline.GetData("json"))
     End Sub
 
     <Fact>
