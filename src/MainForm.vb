@@ -26,22 +26,22 @@ Public Class MainForm
         Err.Clear()
 
         Dim httpObj = CreateObject("MSXML2.ServerXMLHTTP.6.0")
-        if (Err.Number = 0) Then
-            CreateHttpObject = Httpobj
+        If (Err.Number = 0) Then
+            CreateHttpObject = httpObj
             Exit Function
         End If
         Err.Clear()
 
         httpObj = CreateObject("MSXML2.ServerXMLHTTP")
-        if (Err.Number = 0) Then
-            CreateHttpObject = Httpobj
+        If (Err.Number = 0) Then
+            CreateHttpObject = httpObj
             Exit Function
         End If
         Err.Clear()
 
         httpObj = CreateObject("MSXML2.XMLHTTP")
         If (Err.Number = 0) Then
-            CreateHttpObject = Httpobj
+            CreateHttpObject = httpObj
             Exit Function
         End If
         CreateHttpObject = Nothing
@@ -51,7 +51,7 @@ Public Class MainForm
     ''' </summary>
     ''' <returns>JSON文字列</returns>
     Function GetInformationJson()
-        Dim xmlhttp = CreateHttpObject()
+        Dim xmlHttp = CreateHttpObject()
         If (xmlHttp Is Nothing) Then
             GetInformationJson = ""
             Exit Function
@@ -80,7 +80,7 @@ Public Class MainForm
         html = CreateObject("htmlfile")
         span = html.createElement("span")
         span.setAttribute("id", "result")
-        call html.appendChild(span)
+        Call html.appendChild(span)
 
         jscode = ""
         jscode = jscode & "var ary = " & json & ";"
@@ -170,7 +170,7 @@ Public Class MainForm
         'Case Microsoft Office
         Try
             xlapp = CreateObject("Excel.Application")
-        Catch ex as Exception
+        Catch ex As Exception
 
         End Try
 
@@ -193,7 +193,7 @@ Public Class MainForm
         Else
             'Excelが32/64なので情報取得時のdefaultはPC版に設定, さらにx64の場合はURLを差し替える
             Try
-                If (IsNumeric(xlApp.Hinstance)) Then
+                If (IsNumeric(xlapp.Hinstance)) Then
                     DownloadUrl = GetEnvDataforJson(strMasterData, x86Url)
                 Else
                     DownloadUrl = GetEnvDataforJson(strMasterData, x64Url)
@@ -202,8 +202,8 @@ Public Class MainForm
                 DownloadUrl = GetEnvDataforJson(strMasterData, x64Url)
             End Try
 
-            xlApp.Application.Quit
-            xlApp = Nothing
+            xlapp.Application.Quit
+            xlapp = Nothing
         End If
 
         If (Not IsInstalledNetFramework4FromRegistry()) Then
@@ -261,7 +261,7 @@ Public Class MainForm
             Me.Close()
             Exit Sub
         Else
-            if e.Error Is Nothing Then
+            If e.Error Is Nothing Then
                 Me.MessageLabel.Text = "ダウンロードが完了しました。ダウンロードしたインストーラーを実行します。"
             Else
                 Me.MessageLabel.Text = e.Error.Message
