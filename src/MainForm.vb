@@ -134,7 +134,7 @@ Public Class MainForm
             Try
                 If Proc.MainModule.ModuleName.ToLower.IndexOf("excel.exe") <> -1 Then
                     If MsgBoxResult.Yes = MsgBox("Excelが起動しています。プロセスを強制的に終了させてよろしいですか？" + vbCrLf + "(作業中のデータが失われる可能性があります。)", vbInformation + vbYesNo, apptitle + "　インストーラー") Then
-                        ShellEnd("cmd.exe /c taskkill /F /IM EXCEL.EXE", 1)
+                        ShellEnd("cmd.exe /c taskkill /F /IM EXCEL.EXE", vbNormalFocus)
                     Else
                         MsgBox("恐れ入りますが、Excelをすべて終了させてから再度実行してください", vbOKOnly + vbCritical, apptitle + "　インストールエラー")
                         Me.Close()
@@ -143,7 +143,7 @@ Public Class MainForm
                 End If
                 If Proc.MainModule.ModuleName.ToLower.IndexOf("izarssapp.exe") <> -1 Then
                     If MsgBoxResult.Yes = MsgBox("izaRSS設定アプリが常駐しています。プロセスを強制的に終了させてよろしいですか？" + vbCrLf + "(作業中のデータが失われる可能性があります。)", vbInformation + vbYesNo, apptitle + "　インストーラー") Then
-                        ShellEnd("cmd.exe /c taskkill /F /IM izarssapp.EXE", 1)
+                        ShellEnd("cmd.exe /c taskkill /F /IM izarssapp.EXE", vbNormalFocus)
                     Else
                         MsgBox("恐れ入りますが、izaRSS設定アプリを終了させてから再度実行してください", vbOKOnly + vbCritical, apptitle + "　インストールエラー")
                         Me.Close()
