@@ -176,7 +176,7 @@ Public Class MainForm
 
         'Case Kingsoft Office
         If (xlapp Is Nothing) Then
-            For i As Object = 15 To 100
+            For i As Integer = 15 To 100
                 Try
                     xlapp = CreateObject("Excel.Application." & i)
                 Catch ex As Exception
