@@ -66,9 +66,7 @@ Public Class MainForm
             Exit Function
         End Try
 
-        Dim response = xmlHttp.responseText
-
-        GetInformationJson = response
+        GetInformationJson = xmlHttp.responseText
     End Function
 
     'JSONを第１引数にもらって, 第２引数をキーに設定されている値を返却する
