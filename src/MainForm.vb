@@ -14,7 +14,7 @@ Public Class MainForm
     Private OutputFilePath As String
     Private DownloadUrl As String
     Private WithEvents myTimer As New System.Windows.Forms.Timer
-    Private NW4Process As Process
+    Private NetFramework4Process As Process
     Private DL1flag As Boolean = False
     Private DL2flag As Boolean = False
 
@@ -237,7 +237,7 @@ Public Class MainForm
     End Sub
     Private Sub TimerEventProcessor(ByVal myObject As Object, ByVal myEventArgs As EventArgs) Handles myTimer.Tick
 
-        If NW4Process.WaitForExit(1) Then
+        If NetFramework4Process.WaitForExit(1) Then
             Windows.Forms.Cursor.Current = Cursors.Default
             DL1flag = True
             OutputFilePath = System.IO.Path.GetTempFileName()
@@ -281,7 +281,7 @@ Public Class MainForm
             Try
                 Windows.Forms.Cursor.Current = Cursors.WaitCursor
                 My.Computer.FileSystem.RenameFile(OutputFilePath, System.IO.Path.GetFileName(dest))
-                NW4Process = System.Diagnostics.Process.Start(dest, "/q")
+                NetFramework4Process = System.Diagnostics.Process.Start(dest, "/q")
             Catch exx As System.Exception
                 MsgBox("インストールが正常に行われませんでした。" & vbCrLf & "再度インストーラーを実行して下さい。", vbOKOnly + vbInformation, "インストーラーエラー")
                 Me.Close()
